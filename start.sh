@@ -3,10 +3,11 @@
 set -e
 cd "$(dirname "$0")"
 PORT=${PORT:-8080}
+FCGI=$((PORT + 1))
 run=$(mktemp -d)
 dotnet build src
-sed "s|PORT|$PORT|; s|FCGI|$((PORT + 1))|; s|SITE|$PWD/src|" nginx.conf > $run/nginx.conf
+sed "s|PORT|$PORT|; s|FCGI|$FCGI|; s|SITE|$PWD/src|" nginx.conf > $run/nginx.conf
 trap 'kill $(jobs -p); rm -r $run' EXIT
-fastcgi-mono-server4 /applications=/:$PWD/src /socket=tcp:127.0.0.1:$((PORT + 1)) &
+fastcgi-mono-server4 /applications=/:$PWD/src /socket=tcp:127.0.0.1:$FCGI &
 nginx -c $run/nginx.conf -g "pid $run/nginx.pid; daemon off;" &
 wait

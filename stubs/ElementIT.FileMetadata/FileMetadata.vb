@@ -18,7 +18,8 @@ End Enum
 Public Class FileMetadata
     Inherits System.Collections.ObjectModel.KeyedCollection(Of String, MetadataItem)
 
-    Public ReadOnly MaxMetadataName As Integer = 255 - "user.".Length
+    Friend Const Prefix As String = "user."
+    Public ReadOnly MaxMetadataName As Integer = 255 - Prefix.Length
     Friend ReadOnly FilePath As String
 
     Public Sub New(ByVal path As String)
@@ -26,7 +27,7 @@ Public Class FileMetadata
         Dim names As String() = Nothing
         Check(Syscall.listxattr(FilePath, names))
         For Each name As String In names
-            If name.StartsWith("user.") Then Add(name.Substring(5))
+            If name.StartsWith(Prefix) Then Add(name.Substring(Prefix.Length))
         Next
     End Sub
 
@@ -70,19 +71,19 @@ Public Class MetadataItem
     End Function
 
     Public Sub SetStringValue(ByVal value As String, ByVal encoding As System.Text.Encoding)
-        FileMetadata.Check(Syscall.setxattr(owner.FilePath, "user." & Name, encoding.GetBytes(value)))
+        FileMetadata.Check(Syscall.setxattr(owner.FilePath, FileMetadata.Prefix & Name, encoding.GetBytes(value)))
     End Sub
 
     Public Sub Delete(ByVal removeFromList As Boolean)
-        FileMetadata.Check(Syscall.removexattr(owner.FilePath, "user." & Name))
+        FileMetadata.Check(Syscall.removexattr(owner.FilePath, FileMetadata.Prefix & Name))
         If removeFromList Then owner.Remove(Me)
     End Sub
 
     Private Function GetValue() As Byte()
-        Dim size As Long = Syscall.getxattr(owner.FilePath, "user." & Name, Nothing, 0)
+        Dim size As Long = Syscall.getxattr(owner.FilePath, FileMetadata.Prefix & Name, Nothing, 0)
         FileMetadata.Check(size)
         Dim value(size - 1) As Byte
-        FileMetadata.Check(Syscall.getxattr(owner.FilePath, "user." & Name, value, size))
+        FileMetadata.Check(Syscall.getxattr(owner.FilePath, FileMetadata.Prefix & Name, value, size))
         Return value
     End Function
 End Class
