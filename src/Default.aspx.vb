@@ -139,7 +139,7 @@ Public Class _Default
     End Sub
 
     Private Sub btnRead_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnRead.Click
-        If System.IO.File.Exists(txtPath.Text) Or System.IO.Directory.Exists(txtPath.Text) Then
+        If (System.IO.File.Exists(txtPath.Text) Or System.IO.Directory.Exists(txtPath.Text)) AndAlso System.IO.Path.GetFullPath(txtPath.Text).StartsWith(Server.MapPath("~/")) Then
             ReadMetadata(txtPath.Text)
             lblLoaded.Text = System.IO.Path.GetFileName(txtPath.Text) & " metadata loaded"
         Else

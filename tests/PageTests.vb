@@ -61,7 +61,7 @@ Public Class PageTests
     End Function
 
     Private Function Open() As String
-        Dim filePath As String = Path.GetFullPath(Guid.NewGuid().ToString())
+        Dim filePath As String = Path.GetFullPath("../../../../src/obj/" & Guid.NewGuid().ToString())
         File.WriteAllText(filePath, "")
         Post()
         Read(filePath)
@@ -93,7 +93,7 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub ReadListsTheEntriesOfFilesAndFoldersAndRefusesMissingPaths()
+    Public Sub ReadListsTheEntriesOfFilesAndFoldersAndRefusesMissingPathsAndPathsOutsideTheSite()
         Dim filePath As String = Open()
         Assert.Contains(Path.GetFileName(filePath) & " metadata loaded", page)
         Dim folder As String = Directory.CreateDirectory(filePath & ".d").FullName
@@ -104,6 +104,7 @@ Public Class PageTests
         Read(folder)
         Assert.Equal(1, Listed("author"))
         Assert.Contains("File or folder '" & filePath & ".x' not exists!", Read(filePath & ".x"))
+        Assert.Contains("not exists!", Read(Path.GetFullPath("../../../../README.md")))
     End Sub
 
     <Fact>
